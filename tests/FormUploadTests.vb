@@ -46,7 +46,7 @@ Public Class FormUploadTests
     Public Sub UploadFilePostsThePartWithTokenAndMD5()
         Dim hashValue As String
         Using hasher = MD5.Create()
-            hashValue = BitConverter.ToString(hasher.ComputeHash(Text.Encoding.UTF8.GetBytes("part one"))).Replace("-", "").ToLower()
+            hashValue = BitConverter.ToString(hasher.ComputeHash(Text.Encoding.UTF8.GetBytes("part one"))).Replace("-", "")
         End Using
         Dim pair = FormUpload.UploadFile(baseURL + "upload", TempFile("part one"), "part1", "tok", hashValue)
         Assert.Equal(HttpStatusCode.OK, pair.Key.StatusCode)
