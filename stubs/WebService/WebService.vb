@@ -46,33 +46,28 @@ Public Module WebService
         Dim md5 = request.QueryString("md5")
         Dim content As Byte() = Nothing
         Dim failure As String = Nothing
-        SyncLock store
-            Select Case request.HttpMethod
-                Case "POST", "PUT"
-                    Dim body As New MemoryStream()
-                    request.InputStream.CopyTo(body)
-                    content = body.ToArray()
-                    If fileName IsNot Nothing AndAlso md5 IsNot Nothing Then
-                        content = FilePart(content, request.ContentType)
-                        path = path.TrimEnd("/"c) + "/" + fileName
-                        If content Is Nothing OrElse Not String.Equals(HexMD5(content), md5, StringComparison.OrdinalIgnoreCase) Then
-                            context.Response.StatusCode = 400
-                            failure = "md5 does not match the part named file"
-                        End If
+        Select Case request.HttpMethod
+            Case "POST", "PUT"
+                Dim body As New MemoryStream()
+                request.InputStream.CopyTo(body)
+                content = body.ToArray()
+                If fileName IsNot Nothing AndAlso md5 IsNot Nothing Then
+                    content = FilePart(content, request.ContentType)
+                    path = path.TrimEnd("/"c) + "/" + fileName
+                    If content Is Nothing OrElse Not String.Equals(HexMD5(content), md5, StringComparison.OrdinalIgnoreCase) Then
+                        context.Response.StatusCode = 400
+                        failure = "md5 does not match the part named file"
                     End If
-                    If failure Is Nothing Then store(path) = content
-                Case "GET", "DELETE"
-                    If Not store.TryGetValue(path, content) Then
-                        context.Response.StatusCode = 404
-                        failure = "nothing stored at " + path
-                    ElseIf request.HttpMethod = "DELETE" Then
-                        store.Remove(path)
-                    End If
-                Case Else
-                    context.Response.StatusCode = 405
-                    failure = request.HttpMethod + " is not served"
-            End Select
-        End SyncLock
+                End If
+                If failure Is Nothing Then store(path) = content
+            Case "GET", "DELETE"
+                If Not store.TryGetValue(path, content) Then
+                    context.Response.StatusCode = 404
+                    failure = "nothing stored at " + path
+                ElseIf request.HttpMethod = "DELETE" Then
+                    store.Remove(path)
+                End If
+        End Select
 
         Dim answerText = failure
         If failure Is Nothing Then
