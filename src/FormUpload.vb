@@ -32,7 +32,7 @@ Public NotInheritable Class FormUpload
         Dim requestTimer = New Stopwatch()
         requestTimer.Start()
         Try
-            URI = URI + "?file_name=" + fileName + "&md5=" + MD5hashValue
+            URI = URI + "?file_name=" + System.Uri.EscapeDataString(fileName) + "&md5=" + MD5hashValue
 
             Dim fileContent = New StreamContent(System.IO.File.OpenRead(filePath))
 
@@ -187,6 +187,9 @@ Public NotInheritable Class FormUpload
 
         Catch ex As Exception
             log.Error(ex.Message, ex)
+            If TypeOf ex Is WebException AndAlso CType(ex, WebException).Response IsNot Nothing Then
+                CType(ex, WebException).Response.Close()
+            End If
         Finally
             request = Nothing
             response = Nothing
@@ -225,9 +228,9 @@ Public NotInheritable Class FormUpload
             If request.Method = "POST" Then
                 ' Non-ASCII characters in the JSON are replaced with "?".
                 Dim byteSourceText As Byte() = ASCIIEnkoder.GetBytes(content)
-                request.ContentLength = content.Length
+                request.ContentLength = byteSourceText.Length
                 Dim writeStream As Stream = request.GetRequestStream()
-                writeStream.Write(byteSourceText, 0, content.Length)
+                writeStream.Write(byteSourceText, 0, byteSourceText.Length)
                 writeStream.Close()
             End If
             Dim requestTimer = New Stopwatch()
@@ -245,6 +248,9 @@ Public NotInheritable Class FormUpload
             log.Error(exc.Message, exc)
             If exc.InnerException IsNot Nothing Then
                 log.Error(exc.InnerException.Message)
+            End If
+            If TypeOf exc Is WebException AndAlso CType(exc, WebException).Response IsNot Nothing Then
+                CType(exc, WebException).Response.Close()
             End If
             ' Same as the default pair: Key and Value are both Nothing.
             Return New KeyValuePair(Of Object, StreamReader)(Nothing, Nothing)

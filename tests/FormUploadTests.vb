@@ -51,6 +51,9 @@ Public Class FormUploadTests
         Dim pair = FormUpload.UploadFile(baseURL + "upload", TempFile("part one"), "part1", "tok", hashValue)
         Assert.Equal(HttpStatusCode.OK, pair.Key.StatusCode)
         Assert.Equal("/upload/part1 tok part one", Fields(pair.Value, "path", "token", "content"))
+        ' A name with a space, "&", "#" or "+" reaches the service whole.
+        pair = FormUpload.UploadFile(baseURL + "upload", TempFile("part one"), "part 1 & 2 #3+4", "tok", hashValue)
+        Assert.Equal("/upload/part 1 & 2 #3+4 part one", Fields(pair.Value, "path", "content"))
     End Sub
 
     <Fact>
