@@ -20,7 +20,7 @@ Public Module WebService
     ''' <summary>
     ''' Listens on the prefix and answers its requests one at a time on a background thread.
     ''' </summary>
-    Public Function Start(ByVal prefix As String) As HttpListener
+    Public Sub Start(ByVal prefix As String)
         Dim listener As New HttpListener()
         listener.Prefixes.Add(prefix)
         listener.Start()
@@ -36,8 +36,7 @@ Public Module WebService
             End Sub)
         worker.IsBackground = True
         worker.Start()
-        Return listener
-    End Function
+    End Sub
 
     Private Sub Answer(ByVal context As HttpListenerContext)
         Dim request = context.Request
