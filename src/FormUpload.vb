@@ -204,7 +204,6 @@ Public NotInheritable Class FormUpload
     ''' byPassProxy holds.
     ''' </summary>
     Public Shared Function postRequest(ByVal URI As String, ByVal api_token As String, ByVal content As String) As KeyValuePair(Of Object, StreamReader)
-        Dim result = String.Empty
         Try
             Dim responseStream As StreamReader
             Dim ASCIIEnkoder As New ASCIIEncoding
@@ -238,7 +237,6 @@ Public NotInheritable Class FormUpload
             ' A 4xx or 5xx status throws here and is handled by the catch.
             response = request.GetResponse()
             responseStream = New StreamReader(response.GetResponseStream())
-            Dim statusCode As HttpStatusCode = response.StatusCode
             requestTimer.Stop()
             log.Info("Response Time taken " & CStr(requestTimer.ElapsedMilliseconds / 1000))
             Return New KeyValuePair(Of Object, StreamReader)(response, responseStream)
